@@ -1,0 +1,1 @@
+<%@ Page Inherits="ValtaLor.Controls.ValidCode" AutoEventWireup="true" %>
