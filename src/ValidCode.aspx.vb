@@ -12,7 +12,7 @@ Public Class ValidCode
         ValidCode = RndNum()
 
         ' Any other Sname stores no code, but the image is still sent.
-        Select Case Request("Sname").ToString()
+        Select Case Request("Sname")
             Case "reg"
                 Session("regma") = LCase(ValidCode)
             Case "com"
@@ -36,19 +36,33 @@ Public Class ValidCode
         '创建一个新的画面
         Dim g = Graphics.FromImage(ImageCode)
 
-        '填充背影颜色
-        g.FillRectangle(New SolidBrush(ColorTranslator.FromHtml("#" & StrColor)), New Rectangle(0, 0, ImageWidth, 17))
+        Dim CodeFont As New Font("BatangChe", 10)
+        Dim CodeBrush As New SolidBrush(Color.White)
 
-        g.DrawString(Mid(ExtraCode, 1, 1), New Font("BatangChe", 10), New SolidBrush(ColorTranslator.FromHtml(getColor())), 3.0F, 1.5F)
-        g.DrawString(Mid(ExtraCode, 2, 1), New Font("BatangChe", 10), New SolidBrush(ColorTranslator.FromHtml(getColor())), 12.0F, 1.5F)
-        g.DrawString(Mid(ExtraCode, 3, 1), New Font("BatangChe", 10), New SolidBrush(ColorTranslator.FromHtml(getColor())), 21.0F, 1.5F)
-        g.DrawString(Mid(ExtraCode, 4, 1), New Font("BatangChe", 10), New SolidBrush(ColorTranslator.FromHtml(getColor())), 30.0F, 1.5F)
+        '填充背影颜色
+        Try
+            CodeBrush.Color = ColorTranslator.FromHtml("#" & StrColor)
+        Catch
+            ' A missing or non-hex colour leaves the background white.
+        End Try
+        g.FillRectangle(CodeBrush, New Rectangle(0, 0, ImageWidth, 17))
+
+        CodeBrush.Color = ColorTranslator.FromHtml(getColor())
+        g.DrawString(Mid(ExtraCode, 1, 1), CodeFont, CodeBrush, 3.0F, 1.5F)
+        CodeBrush.Color = ColorTranslator.FromHtml(getColor())
+        g.DrawString(Mid(ExtraCode, 2, 1), CodeFont, CodeBrush, 12.0F, 1.5F)
+        CodeBrush.Color = ColorTranslator.FromHtml(getColor())
+        g.DrawString(Mid(ExtraCode, 3, 1), CodeFont, CodeBrush, 21.0F, 1.5F)
+        CodeBrush.Color = ColorTranslator.FromHtml(getColor())
+        g.DrawString(Mid(ExtraCode, 4, 1), CodeFont, CodeBrush, 30.0F, 1.5F)
 
         ' PNG is encoded into memory first because the encoder needs a seekable stream.
         ImageCode.Save(imageStream, ImageFormat.Png)
         Response.ClearContent()
         Response.ContentType = "image/png"
         Response.BinaryWrite(imageStream.ToArray)
+        CodeFont.Dispose()
+        CodeBrush.Dispose()
         g.Dispose()
         ImageCode.Dispose()
         imageStream.Close()
@@ -60,7 +74,7 @@ Public Class ValidCode
         Dim X As Short
         Dim ResultCode As String = Nothing
         For X = 1 To 10
-            ResultCode &= Str.Split(",")(RandomIndex(33))
+            ResultCode &= Str.Split(",")(RandomIndex(34))
         Next
         ' Only characters six to nine of the ten drawn are kept, always four characters since
         ' each list entry is one character.
@@ -70,8 +84,8 @@ Public Class ValidCode
     Private Function RandomIndex(ByVal max As Integer) As Integer
         Dim buf(3) As Byte
         Dim value As UInteger
-        ' Rejection bound so each index is equally likely: for max 33, MaxValue Mod 33 is 3,
-        ' so limit is 4294967292 and the top few values are redrawn.
+        ' Rejection bound so each index is equally likely: for max 34, MaxValue Mod 34 is 17,
+        ' so limit is 4294967278 and the top few values are redrawn.
         Dim limit As UInteger = UInteger.MaxValue - (UInteger.MaxValue Mod CUInt(max))
         Using rng As New RNGCryptoServiceProvider()
             Do

@@ -22,18 +22,25 @@ Public Class ValidCodeTests
         End Sub
     End Class
 
-    <Theory>
-    <InlineData("reg", "FFFFFF", "regma")>
-    <InlineData("com", "FFFF00", "comma")>
-    <InlineData("zzz", "0000FF", Nothing)>
-    Public Sub SendsThePngAndKeepsTheCodeUnderTheSnamesKey(ByVal sname As String, ByVal color As String, ByVal key As String)
-        Dim worker As New Worker("Sname=" & sname & "&color=" & color)
+    Private Shared Function Serve(ByVal worker As Worker) As HttpContext
         Dim context As New HttpContext(worker)
         SessionStateUtility.AddHttpSessionStateToContext(context, New HttpSessionStateContainer("test", New SessionStateItemCollection(),
             New HttpStaticObjectsCollection(), 20, True, HttpCookieMode.UseCookies, SessionStateMode.InProc, False))
 
         Call New ValtaLor.Controls.ValidCode().ProcessRequest(context)
         context.Response.Flush()
+        Return context
+    End Function
+
+    <Theory>
+    <InlineData("Sname=reg&color=FFFFFF", "FFFFFF", "regma")>
+    <InlineData("Sname=com&color=FFFF00", "FFFF00", "comma")>
+    <InlineData("Sname=zzz&color=0000FF", "0000FF", Nothing)>
+    <InlineData("color=0000FF", "0000FF", Nothing)>
+    <InlineData("Sname=reg", "FFFFFF", "regma")>
+    Public Sub SendsThePngAndKeepsTheCodeUnderTheSnamesKey(ByVal query As String, ByVal color As String, ByVal key As String)
+        Dim worker As New Worker(query)
+        Dim context As HttpContext = Serve(worker)
 
         Assert.Equal("image/png", context.Response.ContentType)
         Using image As New Bitmap(New MemoryStream(worker.Body.ToArray()))
@@ -56,6 +63,15 @@ Public Class ValidCodeTests
             Assert.Equal(1, context.Session.Count)
             Assert.Matches("^[1-9a-np-z]{4}$", CStr(context.Session(key)))
         End If
+    End Sub
+
+    <Fact>
+    Public Sub DrawsTheLastCharacterOfTheList()
+        Dim codes As String = ""
+        For i As Integer = 1 To 200
+            codes &= Serve(New Worker("Sname=reg&color=FFFFFF")).Session("regma")
+        Next
+        Assert.Contains("z", codes)
     End Sub
 
 End Class
