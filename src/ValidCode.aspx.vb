@@ -98,7 +98,7 @@ Public Class ValidCode
 
     '设置字符的颜色
     Private Function getColor() As String
-        Dim Str(6) As String
+        Dim Str(5) As String
         Str(0) = "#FF0000"
         Str(1) = "#0000FF"
         Str(2) = "#FF6600"
